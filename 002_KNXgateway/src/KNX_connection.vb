@@ -467,8 +467,12 @@ Imports EIBA.Interop.Falcon
         dtSend()
     End Sub
     Private Sub dtSend()
+        ' Date as DPT 11.001 (day, month, year) and time of day as DPT 10.001 (weekday and
+        ' hour, minutes, seconds), each byte in hex behind "&H".
         Try
-            MsgBox("Sending date & time")
+            Dim n As Date = Now
+            write(dtDateAdr, "&H" & n.Day.ToString("X2") & n.Month.ToString("X2") & (n.Year Mod 100).ToString("X2"), False)
+            write(dtTimeAdr, "&H" & (Weekday(n, FirstDayOfWeek.Monday) * 32 + n.Hour).ToString("X2") & n.Minute.ToString("X2") & n.Second.ToString("X2"), False)
         Catch
         End Try
     End Sub
@@ -482,7 +486,7 @@ Imports EIBA.Interop.Falcon
     End Sub
 #End Region
 #Region "shared commands"
-    Private Function getInstalledVersion(ByVal fam As String)
+    Public Function getInstalledVersion(ByVal fam As String)
         Dim User As RegistryKey
         Dim k As RegistryKey
         Dim ret As String

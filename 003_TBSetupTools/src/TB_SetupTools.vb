@@ -27,7 +27,7 @@ Public Class TB_SetupTools
             Dim pTemp As String = Application.ExecutablePath
             ' Keep only the file name. After the first "-", trim and drop ".exe": "Setup-Foo.exe"
             ' gives "Foo". Without a "-" or with nothing after it, the app closes.
-            pTemp = pTemp.Substring(pTemp.LastIndexOf("\") + 1)
+            pTemp = System.IO.Path.GetFileName(pTemp)
             If pTemp.Contains("-") Then
                 pTemp = pTemp.Substring(pTemp.IndexOf("-") + 1).Trim()
                 pTemp = pTemp.Replace(".exe", "")
