@@ -1,4 +1,3 @@
-Option Explicit On
 Imports System.Runtime.InteropServices
 Imports EIBA.Interop.Falcon
 Partial Public Class KNX_connection

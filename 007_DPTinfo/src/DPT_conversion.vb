@@ -1,5 +1,3 @@
-Option Explicit On
-
 Namespace DPT_info
     ''' <summary>
     ''' Converts values to and from KNX datapoint types: 1.001 (switch), 5.001 (0..255 on the bus,

@@ -19,7 +19,7 @@ Public Class ManagementObjectSearcher
         Dim found As New List(Of ManagementObject)
         Dim table As String = query.Substring(query.LastIndexOf(" ") + 1)
         If table = "Win32_OperatingSystem" Then
-            Dim serial As String = File.ReadAllText("/etc/machine-id").Trim()
+            Dim serial As String = If(File.Exists("/etc/machine-id"), File.ReadAllText("/etc/machine-id").Trim(), Environment.MachineName)
             found.Add(New ManagementObject(New Dictionary(Of String, Object) From {{"SerialNumber", serial}}))
         ElseIf table = "Win32_Processor" Then
             'one entry a physical processor, as WMI gives them
