@@ -16,6 +16,7 @@ Public Class GatewayTests
         Assert.True(knx.getDemo())
         Assert.Equal("Connection Opened OK", knx.getKXNConnectionStatus())
         Assert.Equal("Connection to KNX closed!", knx.close())
+        knx.Dispose()
         knx = Installed("Custom1", "Custom", "Device")
         knx.setRegistry("", "{" & Guid.NewGuid().ToString() & "}", "COM1")
         Assert.Equal("Connection to KNX opened in demo mode!", knx.open(key, "Custom1", "mctl21"))

@@ -61,6 +61,7 @@ Public Class KNXManagerTests
         Assert.Equal(New Byte() {1, 0}, Sent(driver, switch, "ON", "OFF"))
         Assert.Equal(New Byte() {255, 102, 76, 102}, Sent(driver, dimmer, "ON", "ON 40", "DIM", "BRIGHT"))
         Assert.Equal({40, 40}, {dimmer.Level, switch.Level})
+        Assert.Equal({True, False}, {driver.SendCommand(switch, "ON", 0), driver.SendCommand(Device("KNX_BINSW", "1/1/1", "1/1/1"), "ON", 0)})
         driver.Stop()
     End Sub
 
@@ -71,9 +72,14 @@ Public Class KNXManagerTests
         Assert.Equal(New Byte() {255, 230, 0}, Sent(driver, shade, "ALLDOWN", "SHADEUP", "ALLUP"))
         Assert.Equal(New Byte() {0}, Sent(driver, Device("KNX_SHADES1", "15/7/1", "1/1/1"), "SHADESTOP"))
         Dim bus As KNX_connection = Listener()
+        Dim heard As New List(Of Byte)
+        AddHandler bus.KNX_event, Sub(address As String, data As Object) heard.Add(CType(data, Byte())(0))
         Assert.Equal(New Byte() {0}, Sent(driver, stepper, "STEPUPBIT"))
-        Threading.Thread.Sleep(600)
+        driver.SendCommand(stepper, "STEPDOWNBIT", 0)
+        Threading.Thread.Sleep(1000)
         Assert.Equal(New Byte() {1}, bus.read("15/7/1"))
+        'each step sends its own stop telegram once
+        Assert.Equal(New Byte() {0, 1, 1, 1}, heard.ToArray())
         bus.close()
         driver.Stop()
     End Sub

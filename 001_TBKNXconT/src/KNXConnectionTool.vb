@@ -167,20 +167,20 @@ Public Class KNXConnectionTool
                 End If
                 'save the new connection
                 knx.setRegistry(family, conParam(0), conParam(1))
-                ' If saving throws, the catch replaces the text built above.
+                ' If saving throws, the catch shows the connection that is still saved.
                 Return ret
             Else
                 Return "< no connection specified >"
             End If
         Catch ex As Exception
-            Return "< no connection specified >"
+            Return getSavedCon(family)
         End Try
     End Function
 
     'sets the connection (common or custom) to use for the specified product family
     Public Sub setConUsed()
-        ' The radio choice is stored only when the host calls this; failures are ignored, so the
-        ' stored choice can differ from the radios.
+        ' The radio choice is stored only when the host calls this; a failure to store it is
+        ' passed on to the host.
         Try
             If R_commonCon.Checked Then
                 knx.setUsedConnection(prodFam, "Common")
@@ -188,7 +188,7 @@ Public Class KNXConnectionTool
                 knx.setUsedConnection(prodFam, "Custom")
             End If
         Catch ex As Exception
-            'empty catch, in case the savings fails 
+            Throw
         End Try
     End Sub
 

@@ -82,8 +82,11 @@ Imports EIBA.Interop.Falcon
     End Function
 #End Region
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
-        CObj(c).Dispose()
-        CObj(g).Dispose()
+        ' Before open or after close c and g are Nothing; the timers are stopped with them.
+        If Not conCheck Is Nothing Then conCheck.Dispose()
+        deactivateDateTime()
+        If Not c Is Nothing Then CObj(c).Dispose()
+        If Not g Is Nothing Then CObj(g).Dispose()
     End Sub
     <ComVisible(True)> _
     Public Function getDemo() As Boolean
@@ -431,8 +434,8 @@ Imports EIBA.Interop.Falcon
     <ComVisible(True)> _
     Public Sub activateDateTime(ByVal dateAddress As String, ByVal timeAddress As String, ByVal sendAtStart As Boolean)
         Try
-            ' The three-argument form passes 0 minutes.
-            activateDateTime(dateAddress, timeAddress, 0, sendAtStart)
+            ' The three-argument form sends every 60 minutes.
+            activateDateTime(dateAddress, timeAddress, 60, sendAtStart)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -443,8 +446,9 @@ Imports EIBA.Interop.Falcon
             Try
                 dtDateAdr = dateAddress
                 dtTimeAdr = timeAddress
-                ' A new timer is created on every call; deactivateDateTime only stops the one
-                ' created most recently.
+                ' A new timer is created on every call; the one from an earlier call is stopped
+                ' first.
+                deactivateDateTime()
                 dtTim = New System.Timers.Timer()
                 AddHandler dtTim.Elapsed, AddressOf dtTimElapsed
                 ' Minutes to milliseconds, e.g. 15 minutes gives 900000 ms.
@@ -478,11 +482,13 @@ Imports EIBA.Interop.Falcon
     End Sub
     <ComVisible(True)> _
     Public Sub deactivateDateTime()
-        ' Assumes activateDateTime ran first; otherwise dtTim is Nothing.
+        ' Does nothing unless activateDateTime started a timer.
+        If dtTim Is Nothing Then Return
         dtTim.Stop()
         RemoveHandler dtTim.Elapsed, AddressOf dtTimElapsed
         dtTim.Enabled = False
         dtTim.Dispose()
+        dtTim = Nothing
     End Sub
 #End Region
 #Region "shared commands"

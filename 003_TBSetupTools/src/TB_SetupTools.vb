@@ -26,7 +26,8 @@ Public Class TB_SetupTools
         Try
             Dim pTemp As String = Application.ExecutablePath
             ' Keep only the file name. After the first "-", trim and drop ".exe": "Setup-Foo.exe"
-            ' gives "Foo". Without a "-" or with nothing after it, the app closes.
+            ' gives "Foo". Without a "-" or with nothing after it, the app closes without
+            ' creating the panels.
             pTemp = System.IO.Path.GetFileName(pTemp)
             If pTemp.Contains("-") Then
                 pTemp = pTemp.Substring(pTemp.IndexOf("-") + 1).Trim()
@@ -46,7 +47,7 @@ Public Class TB_SetupTools
             Me.Close()
         End Try
 
-        initForm()
+        If Not progName = "" Then initForm()
     End Sub
 
     Private Function getMSIVersion(ByVal fam As String) As String

@@ -28,6 +28,7 @@ Public Class KNXManager
 
 	Private saveAddr As String
 	Dim WithEvents tid As Timers.Timer ' Used for roller shade connected to multiple KNX telegrams
+	Private stepAddr As New System.Collections.Concurrent.ConcurrentDictionary(Of Object, String) ' Stop address of each pending step timer
 	Private demoMin As Integer = 5 ' When demonstration the adapter is restricted to address "15/7/1" for five minutes
 	Dim WithEvents demoTid As Timers.Timer
 	Private conRepetitions As Integer = 0
@@ -86,6 +87,9 @@ Public Class KNXManager
 	''' <summary>Called just before Stop Before the panel is taken down.</summary>
 	Protected Overrides Sub InternalShutdown()
 		State = EAdapterState.adsStopping
+		' The demo and step timers stop with the driver; a restart starts a new demo timer.
+		If Not demoTid Is Nothing Then demoTid.Dispose()
+		If Not tid Is Nothing Then tid.Dispose()
 		Try
 			Dim readValue = knx_con.close()
 			SrvUtil.LogDebug("KNX connection: " + readValue)
@@ -253,10 +257,11 @@ Public Class KNXManager
 				readStatus = True
 				sendValue = "0"				 ' Value which shall be sent
 				retStr = devrec.Options.Split("|"c) ' Read node/group addresses 
-				' saveAddr and tid are single fields, so a new step command replaces the
-				' address and timer of one still pending.
+				' saveAddr and tid hold the latest step; stepAddr keeps each pending timer's own
+				' stop address.
 				saveAddr = CStr(retStr(1)) ' Adress to stop telegram
 				tid = New Timers.Timer()
+				stepAddr(tid) = saveAddr
 				AddHandler tid.Elapsed, AddressOf tid_Shades
 				' The first option field is the travel time in seconds, e.g. "2.5|1/2/3" sends
 				' the stop telegram to 1/2/3 after 2500 ms.
@@ -270,6 +275,7 @@ Public Class KNXManager
 				retStr = devrec.Options.Split("|"c)
 				saveAddr = CStr(retStr(1)) ' Adress to start downdirection
 				tid = New Timers.Timer()
+				stepAddr(tid) = saveAddr
 				AddHandler tid.Elapsed, AddressOf tid_Shades
 				tid.Interval = (Val(retStr(0))) * 1000
 				tid.Enabled = True
@@ -353,6 +359,7 @@ Public Class KNXManager
 				SrvUtil.LogDebug("KNX connection: " + writeResult)
 			Else
 				SrvUtil.LogDebug("KNX telegram to bus: [" + curAddr + ", " + sendValue + "] for device [" + devrec.Name + "]")
+				SendCommand = True ' Only a telegram the gateway accepted counts as sent
 			End If
 			If Not (readValue = "-") Then ' Write device status
 				' Status is applied by address to every device whose listening addresses
@@ -450,15 +457,17 @@ Public Class KNXManager
 		End If
 	End Sub
 
-	Private Sub tid_Shades(sender As Object, e As ElapsedEventArgs) Handles tid.Elapsed ' Shade stop when moves
-		' Telegram when stop roller shade is to be sent
-		tid.Stop()
+	Private Sub tid_Shades(sender As Object, e As ElapsedEventArgs) ' Shade stop when moves
+		' Telegram when stop roller shade is to be sent; sender is the step's own timer
+		sender.Stop()
 		' The value "1" is sent to the address in the second option field once the timer
 		' elapses.
-		knx_con.write(saveAddr, "1", True)
-		SrvUtil.LogDebug("KNX telegram to bus: [" + saveAddr + ", 1]")
-		tid.Enabled = False ' Trigger only once
-		tid.Dispose()
+		Dim stopAddr As String = Nothing
+		stepAddr.TryRemove(sender, stopAddr)
+		knx_con.write(stopAddr, "1", True)
+		SrvUtil.LogDebug("KNX telegram to bus: [" + stopAddr + ", 1]")
+		sender.Enabled = False ' Trigger only once
+		sender.Dispose()
 	End Sub
 
 	' Event handler when a KNX publish message has arrived from the KNX system (bus)
