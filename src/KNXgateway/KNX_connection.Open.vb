@@ -30,7 +30,7 @@ Partial Public Class KNX_connection
             Else
                 str_con = getSavedConnection("")
             End If
-            conParam = str_con.Split(CChar("|"))
+            conParam = str_con.Split("|"c)
             id = conParam(0)
             If id = "" Or id = "-" Then
                 Throw New Exception("No connection specified.")

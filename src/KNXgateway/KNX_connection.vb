@@ -85,8 +85,8 @@ Imports EIBA.Interop.Falcon
         ' Before open or after close c and g are Nothing; the timers are stopped with them.
         If Not conCheck Is Nothing Then conCheck.Dispose()
         deactivateDateTime()
-        If Not c Is Nothing Then CObj(c).Dispose()
-        If Not g Is Nothing Then CObj(g).Dispose()
+        If Not c Is Nothing Then c.Dispose()
+        If Not g Is Nothing Then g.Dispose()
     End Sub
     <ComVisible(True)> _
     Public Function getDemo() As Boolean
@@ -169,14 +169,13 @@ Imports EIBA.Interop.Falcon
                 ret1 = "-"
                 ret2 = "-"
             Else
-                Dim guid1 As Guid = c.guidEdi
                 ret2 = ""
                 Dim i As Integer
                 ' Each parameter byte becomes one character, e.g. bytes 65,66 give "AB".
                 For i = 0 To c.Parameters.Length - 1
                     ret2 = ret2 & Convert.ToChar(c.Parameters(i))
                 Next
-                ret1 = "{" & guid1.ToString & "}"
+                ret1 = "{" & c.guidEdi.ToString & "}"
             End If
             Return ret1 & "|" & ret2
         Catch ex As Exception
@@ -330,8 +329,7 @@ Imports EIBA.Interop.Falcon
                 e_Write = g.Write(address, Priority.PriorityLow, 6, bits, data)
                 ' The e1202 thrown here is caught by the handler below, so callers see e1203 with
                 ' the e1202 text as its detail line.
-                If (e_Write = 0) Then
-                Else
+                If e_Write <> 0 Then
                     Throw New Exception("|x| Write: Error sending data to KNX bus. (e1202)")
                 End If
                 Return "Telegram sent Ok!"
@@ -346,8 +344,7 @@ Imports EIBA.Interop.Falcon
     Public Function read(ByVal address As String)
         If Not demo Or address = demoAdress Then
             Try
-                Dim ret = g.ReadSync(address, Priority.PriorityLow, 6)
-                Return ret
+                Return g.ReadSync(address, Priority.PriorityLow, 6)
             Catch ex As Exception
                 Throw New Exception("|x| Read: Error reading data from KNX. (e1212)" & vbNewLine & "- " & ex.Message)
             End Try
