@@ -8,9 +8,9 @@ Imports System.Timers
 <System.Runtime.InteropServices.Guid("800998c4-5803-4f4a-92ca-a3c85585e29d")>
 Public Class KNXManager
 	Inherits AbstractAdapterDriver
-	Const _driverName As [String] = "KNX_A" ' Driver name
+	Const _driverName As String = "KNX_A" ' Driver name
 	Private Shared _version As Version = New Version(1, 0, 0)
-	Public Overrides ReadOnly Property PluginName() As [String]
+	Public Overrides ReadOnly Property PluginName() As String
 		Get
 			Return _driverName
 		End Get
@@ -43,7 +43,7 @@ Public Class KNXManager
 
 		' The accepted range is 0 to 50000 ms.
 		If _iTimeout < 0 OrElse _iTimeout > MAX_RESP_TIMEOUT Then
-			SrvUtil.LogError([String].Format("{0}: invalid response timeout parameter; reset to default.", PluginName))
+			SrvUtil.LogError(String.Format("{0}: invalid response timeout parameter; reset to default.", PluginName))
 		End If
 	End Sub
 
@@ -138,7 +138,7 @@ Public Class KNXManager
 	''' <param name="devrec">Device record.</param>
 	''' <param name="command">Text command to be sent to the devrecice.</param>
 	''' <param name="repeatCount">The number of times to repeat that command.</param>
-	Public Overloads Overrides Function SendCommand(devrec As AbstractDevice, command As [String], repeatCount As Integer) As Boolean
+	Public Overloads Overrides Function SendCommand(devrec As AbstractDevice, command As String, repeatCount As Integer) As Boolean
 		Dim curAddr As String = "-" ' KNX address to be sent to
 		Dim readStatus As Boolean ' True when status shall be interrogated
 		Dim sendValue As String = "-" ' Data to be sent to the KNX address
@@ -248,7 +248,7 @@ Public Class KNXManager
 
 			ElseIf command = "SHADESTOP" Then ' Shade stop when moves
 				readStatus = True
-				sendValue = CStr(0)				 ' Address wich shall be sent
+				sendValue = "0"				 ' Value which shall be sent
 				retStr = devrec.Options.Split("|"c) ' Read node/group addresses
 				' The stop telegram goes to the first option field, not to the device address.
 				curAddr = retStr(0) ' KNX address to be sent stop value to (move stop)
@@ -265,7 +265,7 @@ Public Class KNXManager
 				AddHandler tid.Elapsed, AddressOf tid_Shades
 				' The first option field is the travel time in seconds, e.g. "2.5|1/2/3" sends
 				' the stop telegram to 1/2/3 after 2500 ms.
-				tid.Interval = (Val(retStr(0))) * 1000
+				tid.Interval = Val(retStr(0)) * 1000
 				tid.Enabled = True
 				tid.Start()
 
@@ -277,7 +277,7 @@ Public Class KNXManager
 				tid = New Timers.Timer()
 				stepAddr(tid) = saveAddr
 				AddHandler tid.Elapsed, AddressOf tid_Shades
-				tid.Interval = (Val(retStr(0))) * 1000
+				tid.Interval = Val(retStr(0)) * 1000
 				tid.Enabled = True
 				tid.Start()
 
@@ -328,7 +328,7 @@ Public Class KNXManager
 				' Skips the seven characters "SETSPH " so the rest is the setpoint; -999
 				' passes through without scale conversion or storing.
 				sendValue = command.Substring(7)
-				' Convert to Kelvin
+				' Convert to centigrade
 				Dim therm As IThermostat = DirectCast(devrec, IThermostat)
 				If CDbl(sendValue) <> -999 Then
 					' A TempScale of 0 means the entered value is Fahrenheit; it is turned
@@ -418,7 +418,7 @@ Public Class KNXManager
 	''' </summary>
 	''' <param name="command"></param>
 	''' <returns></returns>
-	Public Overrides Function MaskedLogCommand(command As [String]) As [String]
+	Public Overrides Function MaskedLogCommand(command As String) As String
 		Return command
 	End Function
 
