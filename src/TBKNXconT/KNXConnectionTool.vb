@@ -81,13 +81,13 @@ Public Class KNXConnectionTool
         Try
             ' Field 1 holds the interface description; fewer than two fields throws and ends in "<
             ' no connection found >".
-            Dim conParam() As String = knx.getSavedConnection(family).Split(CChar("|"))
+            Dim conParam() As String = knx.getSavedConnection(family).Split("|"c)
             If conParam(1).StartsWith("COM") Then       'check for RS232 connection
                 ret = "RS232, port: " + conParam(1)
             ElseIf conParam(1).Contains("Device") Then  'check for USB connection
                 ret = "USB device"
             ElseIf conParam(1).Contains("IpAddr") Then  'check for IP connection
-                Dim temps() As String = conParam(1).Split(CChar(";"))
+                Dim temps() As String = conParam(1).Split(";"c)
                 If conParam(1).Contains("NIC") Then     'check for IP routing connection
                     ret = "IP routing"
                     'set multicast address
@@ -140,7 +140,7 @@ Public Class KNXConnectionTool
         Dim ret As String
 
         Try
-            Dim conParam() As String = knx.getConnection().Split(CChar("|"))
+            Dim conParam() As String = knx.getConnection().Split("|"c)
             'check for empty connection
             If conParam(0) <> "-" And conParam(1) <> "-" Then
                 If conParam(1).StartsWith("COM") Then       'check for RS232 connection
@@ -148,7 +148,7 @@ Public Class KNXConnectionTool
                 ElseIf conParam(1).Contains("Device") Then  'check for USB connection
                     ret = "USB device"
                 ElseIf conParam(1).Contains("IpAddr") Then  'check for IP connection
-                    Dim temps() As String = conParam(1).Split(CChar(";"))
+                    Dim temps() As String = conParam(1).Split(";"c)
                     If conParam(1).Contains("NIC") Then     'check for IP routing connection
                         ret = "IP routing"
                         'set multicast address
@@ -181,15 +181,11 @@ Public Class KNXConnectionTool
     Public Sub setConUsed()
         ' The radio choice is stored only when the host calls this; a failure to store it is
         ' passed on to the host.
-        Try
-            If R_commonCon.Checked Then
-                knx.setUsedConnection(prodFam, "Common")
-            Else
-                knx.setUsedConnection(prodFam, "Custom")
-            End If
-        Catch ex As Exception
-            Throw
-        End Try
+        If R_commonCon.Checked Then
+            knx.setUsedConnection(prodFam, "Common")
+        Else
+            knx.setUsedConnection(prodFam, "Custom")
+        End If
     End Sub
 
     'initialize the form by setting the forecolor of the button
