@@ -51,17 +51,17 @@ Public Class TB_SetupTools
     End Sub
 
     Private Function getMSIVersion(ByVal fam As String) As String
-        Dim tempKey As String
-        Dim hkcu As RegistryKey = Registry.Users
+        Dim version As String
+        Dim users As RegistryKey = Registry.Users
         Try
             ' Read-only lookup in the LocalSystem (S-1-5-18) hive. A missing key or value ends in
             ' the catch, so the label shows an empty version.
-            Dim userKey As RegistryKey = hkcu.OpenSubKey("S-1-5-18\Software\Torvozo Galteto\TB_License\" + fam, False)
-            tempKey = userKey.GetValue("ProductVersion")
+            Dim userKey As RegistryKey = users.OpenSubKey("S-1-5-18\Software\Torvozo Galteto\TB_License\" + fam, False)
+            version = userKey.GetValue("ProductVersion")
             userKey.Close()
             userKey = Nothing
 
-            Return tempKey
+            Return version
         Catch ex As Exception
             Return ""
         End Try
